@@ -444,9 +444,10 @@ Public Class Form1
 
         SceneryInfile = New System.IO.StreamReader(INIfilename)
         TempOutfile = New System.IO.StreamWriter(INIfilename + "2")
+        TempOutfile.NewLine = vbCrLf
         While Not SceneryInfile.EndOfStream
-            ' StreamReader.ReadLine accepts CR, LF or CRLF endings, and WriteLine emits the
-            ' platform newline, which is CRLF on Windows.
+            ' StreamReader.ReadLine accepts CR, LF or CRLF endings, and WriteLine emits CRLF on
+            ' every platform, as set above.
             line = SceneryInfile.ReadLine
             TempOutfile.WriteLine(line)
         End While
