@@ -417,6 +417,8 @@ Public Class Form1
         
 
         FileOut = FreeFile()
+        ' Binary mode does not shorten a file, so a copy left from an earlier run goes first.
+        System.IO.File.Delete(INIfilename)
         FileOpen(FileOut, INIfilename, OpenMode.Binary)
         For section = 1 To CFGfileSectionCount
             WriteLine(FileOut, "[" + CFGfileSectionName(section) + "]")
@@ -442,8 +444,16 @@ Public Class Form1
         Dim line As String
 
 
-        SceneryInfile = New System.IO.StreamReader(INIfilename)
-        TempOutfile = New System.IO.StreamWriter(INIfilename + "2")
+        ' Latin-1 carries every byte over as it is, so the copy holds the file's own bytes in
+        ' whatever ANSI code page it was saved. A file that starts with a byte order mark is
+        ' decoded by it and written as UTF-8 without the mark.
+        SceneryInfile = New System.IO.StreamReader(INIfilename, System.Text.Encoding.GetEncoding(28591))
+        SceneryInfile.Peek()
+        If SceneryInfile.CurrentEncoding.CodePage = 28591 Then
+            TempOutfile = New System.IO.StreamWriter(INIfilename + "2", False, SceneryInfile.CurrentEncoding)
+        Else
+            TempOutfile = New System.IO.StreamWriter(INIfilename + "2")
+        End If
         TempOutfile.NewLine = vbCrLf
         While Not SceneryInfile.EndOfStream
             ' StreamReader.ReadLine accepts CR, LF or CRLF endings, and WriteLine emits CRLF on

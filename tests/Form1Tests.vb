@@ -62,6 +62,12 @@ Public Class Form1Tests
 
         RunMelteRa(Folder & " I#/opt/pr", "", "")
         Assert.Equal(OldSections & Airports(5) & Libraries(6), File.ReadAllText(SceneryPathName))
+
+        ' A title saved in an ANSI code page keeps its accented letter.
+        Dim Accented As String = OldSections.Replace("Addon", "Aéroport")
+        File.WriteAllText(SceneryPathName, Accented, System.Text.Encoding.Latin1)
+        RunMelteRa(Folder & " I#/opt/pr", "", "")
+        Assert.Equal(Accented & Airports(3) & Libraries(4), File.ReadAllText(SceneryPathName, System.Text.Encoding.Latin1))
     End Sub
 
     <Theory>
