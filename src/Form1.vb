@@ -32,9 +32,9 @@ Public Class Form1
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         Dim count As Integer
-        Dim SpacePoint As Integer
+        Dim HashPoint As Integer
         Dim RemovingAreas(5) As String
-        Dim bbb As String
+        Dim ModeLetter As String
         Dim adduninstall As Boolean
         Dim RP3D1 As Integer
         Dim RP3D2 As Boolean
@@ -58,20 +58,20 @@ Public Class Form1
                 MessageBox.Show(InputParamString)
             End If
 
-            ' Only the last "#" counts. A "#" is required, because without one SpacePoint stays 0
+            ' Only the last "#" counts. A "#" is required, because without one HashPoint stays 0
             ' and the Left call below gets a negative length.
             For count = 1 To Len(InputParamString)
                 If Mid(InputParamString, count, 1) = "#" Then
-                    SpacePoint = count
+                    HashPoint = count
                     
                 End If
             Next
 
             ' Layout is path, one separator character, mode letter, "#", install path. For "C:\FSX
             ' I#D:\X" this gives path "C:\FSX", mode "I" and install path "D:\X".
-            PathToFile = Microsoft.VisualBasic.Left(InputParamString, SpacePoint - 3)
-            bbb = Mid(InputParamString, SpacePoint - 1, 1)
-            InstallPath = Microsoft.VisualBasic.Right(InputParamString, Len(InputParamString) - SpacePoint)
+            PathToFile = Microsoft.VisualBasic.Left(InputParamString, HashPoint - 3)
+            ModeLetter = Mid(InputParamString, HashPoint - 1, 1)
+            InstallPath = Microsoft.VisualBasic.Right(InputParamString, Len(InputParamString) - HashPoint)
             If Testing Then
                 MessageBox.Show("==" & PathToFile & "==", "Pridavia Config Tool", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 MessageBox.Show("==" & InstallPath & "==", "Pridavia Config Tool", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -81,7 +81,7 @@ Public Class Form1
             SceneryTempPathName = PathToFile & "\tempscenery.cfg"
 
             ' Only an upper-case "I" installs. Any other mode character uninstalls.
-            If bbb = "I" Then
+            If ModeLetter = "I" Then
                 adduninstall = True
                 If Testing Then MessageBox.Show("TESTER INFO - Installed Config Tool EXE is running, will attempt to INSTALL to " & SceneryPathName, "Pridavia Config Tool", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Else
