@@ -33,11 +33,8 @@ Public Class Form1
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         Dim count As Integer
         Dim HashPoint As Integer
-        Dim RemovingAreas(5) As String
         Dim ModeLetter As String
         Dim adduninstall As Boolean
-        Dim RP3D1 As Integer
-        Dim RP3D2 As Boolean
         Abort = False
         Testing = False
 
