@@ -351,7 +351,7 @@ Public Class Form1
             ThisLength = Len(LineContent)
             ' Lines with neither "[" nor "=" are skipped, so they are absent from the rewritten
             ' file.
-            If Not (LineIsWhitespace(LineContent)) Then
+            If Not (LineHasNoSectionOrEntry(LineContent)) Then
                 If Microsoft.VisualBasic.Left(LineContent, 1) = "[" Then
                     CFGfileSectionCount = CFGfileSectionCount + 1
                     ' Assumes "]" is the last character of the line.
@@ -385,23 +385,23 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Despite the name, this returns False only when the line contains "[" or "=".
+    ''' True when the line holds neither "[" nor "=", so it is neither a section header nor an entry.
     ''' </summary>
-    Function LineIsWhitespace(ByVal inputline As String) As Boolean
+    Function LineHasNoSectionOrEntry(ByVal inputline As String) As Boolean
         Dim letter As Integer
-        Dim whitespace As Boolean
+        Dim NoSectionOrEntry As Boolean
         Dim ThisLength As Integer
 
-        whitespace = True
+        NoSectionOrEntry = True
         ThisLength = Len(inputline)
 
         If ThisLength > 0 Then
             For letter = 1 To ThisLength
                 If Mid(inputline, letter, 1) = "[" Or _
-                   Mid(inputline, letter, 1) = "=" Then whitespace = False
+                   Mid(inputline, letter, 1) = "=" Then NoSectionOrEntry = False
             Next
         End If
-        Return whitespace
+        Return NoSectionOrEntry
 
     End Function
 
