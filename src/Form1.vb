@@ -265,7 +265,7 @@ Public Class Form1
 
     Function ReadLine(ByVal FileHandle As Integer) As String
         Dim done As Boolean
-        Dim rubbish As Byte
+        Dim ThisByte As Byte
         Dim outstring As String
 
         outstring = ""
@@ -273,17 +273,17 @@ Public Class Form1
 
         ' The end-of-file test reads FileIn, so callers must pass FileIn as FileHandle.
         Do While (Not EOF(FileIn)) And (Not done)
-            FileGet(FileHandle, rubbish)
+            FileGet(FileHandle, ThisByte)
             ' CR ends a line and LF is dropped. A file using LF alone would come back as one long
             ' line, which is why ConvertINIfile runs first. Each byte becomes one character
             ' through Chr.
-            If rubbish = 13 Then
+            If ThisByte = 13 Then
                 done = True
             Else
-                If rubbish = 10 Then
+                If ThisByte = 10 Then
                     'return set of characters, line feed next
                 Else
-                    outstring = outstring + Chr(rubbish)
+                    outstring = outstring + Chr(ThisByte)
                 End If
             End If
         Loop
