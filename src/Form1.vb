@@ -227,7 +227,7 @@ Public Class Form1
 
     Private Sub UninstallArea(ByVal AreaName As String, ByVal sender As System.Object, ByVal e As System.EventArgs)
         Dim SectionNumber As Integer
-        Dim LineNumber As Integer
+        Dim section As Integer
         Dim x As Integer
 
         ' Uninstalls an associated layer in the scenery.cfg file
@@ -235,11 +235,11 @@ Public Class Form1
         ' Then write them all over it
 
         SectionNumber = 0
-        For LineNumber = 1 To CFGfileSectionCount
-            For x = 1 To CFGfileSectionLength(LineNumber)
+        For section = 1 To CFGfileSectionCount
+            For x = 1 To CFGfileSectionLength(section)
                 ' The key comparison ignores case but the title comparison does not. If several
                 ' sections match, only the last one is removed.
-                If UCase(CFGfileContent(CFGfilePointer(LineNumber, x), 0)) = "TITLE" And CFGfileContent(CFGfilePointer(LineNumber, x), 1) = AreaName Then SectionNumber = LineNumber
+                If UCase(CFGfileContent(CFGfilePointer(section, x), 0)) = "TITLE" And CFGfileContent(CFGfilePointer(section, x), 1) = AreaName Then SectionNumber = section
             Next
         Next
 
@@ -247,11 +247,11 @@ Public Class Form1
             If SectionNumber < CFGfileSectionCount Then
                 ' Shifts the later sections down over the removed one. Its content entries stay in
                 ' CFGfileContent, but nothing points to them, so they are not written.
-                For LineNumber = SectionNumber To CFGfileSectionCount - 1
-                    CFGfileSectionName(LineNumber) = CFGfileSectionName(LineNumber + 1)
-                    CFGfileSectionLength(LineNumber) = CFGfileSectionLength(LineNumber + 1)
-                    For x = 1 To CFGfileSectionLength(LineNumber)
-                        CFGfilePointer(LineNumber, x) = CFGfilePointer(LineNumber + 1, x)
+                For section = SectionNumber To CFGfileSectionCount - 1
+                    CFGfileSectionName(section) = CFGfileSectionName(section + 1)
+                    CFGfileSectionLength(section) = CFGfileSectionLength(section + 1)
+                    For x = 1 To CFGfileSectionLength(section)
+                        CFGfilePointer(section, x) = CFGfilePointer(section + 1, x)
                     Next
                 Next
             End If
